@@ -1,0 +1,41 @@
+Imports System.IO
+Imports System.Reflection
+
+<Assembly: Apartment(Threading.ApartmentState.STA)>
+
+''' <summary>
+''' Points the PCI stand-in at the tests' machine file and opens WinROM's main window on it, as
+''' Main does, once for all tests.
+''' </summary>
+<SetUpFixture>
+Public Class Machine
+
+    <OneTimeSetUp>
+    Public Sub OpenMainWindow()
+        Environment.SetEnvironmentVariable("PCIBUS_MACHINE", Path.Combine(TestContext.CurrentContext.TestDirectory, "TestMachine.txt"))
+        FRM.Show()
+    End Sub
+
+    ''' <summary>
+    ''' The node under "Bus: NN" > "Device: 00" in the main window's tree (the bus in decimal).
+    ''' </summary>
+    Public Shared Function Node(ByVal Bus As Integer) As TreeNode
+        Dim BusNode As TreeNode = FRM.TreeView1.Nodes(0).Nodes.Cast(Of TreeNode).FirstOrDefault(Function(N) N.Text = "Bus: " & Bus.ToString("00"))
+        Return If(BusNode Is Nothing, Nothing, BusNode.Nodes(0).Nodes(0))
+    End Function
+
+    ''' <summary>
+    ''' Raises a control's event through its protected On... method, as the user's action would.
+    ''' </summary>
+    Public Shared Sub Raise(ByVal Target As Object, ByVal Method As String, ByVal Args As EventArgs)
+        Target.GetType.GetMethod(Method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Target, New Object() {Args})
+    End Sub
+
+    ''' <summary>
+    ''' The newest open DataView.
+    ''' </summary>
+    Public Shared Function LastView() As DataView
+        Return Application.OpenForms.OfType(Of DataView).Last
+    End Function
+
+End Class
