@@ -32,6 +32,17 @@ Public Class Machine
     End Sub
 
     ''' <summary>
+    ''' The list WriteEntireEEPROM takes, from address and data pairs.
+    ''' </summary>
+    Public Shared Function Entries(ByVal ParamArray AddressThenData() As Byte) As ArrayList
+        Dim List As New ArrayList
+        For i As Integer = 0 To AddressThenData.Length - 1 Step 2
+            List.Add(New STRUCT_EEPROMINFO With {.ADDR = AddressThenData(i), .DATA = AddressThenData(i + 1)})
+        Next
+        Return List
+    End Function
+
+    ''' <summary>
     ''' The newest open DataView.
     ''' </summary>
     Public Shared Function LastView() As DataView

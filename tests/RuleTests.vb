@@ -24,14 +24,6 @@ Public Class RuleTests
         End Function
     End Class
 
-    Private Shared Function Entries(ByVal ParamArray AddressThenData() As Byte) As ArrayList
-        Dim List As New ArrayList
-        For i As Integer = 0 To AddressThenData.Length - 1 Step 2
-            List.Add(New STRUCT_EEPROMINFO With {.ADDR = AddressThenData(i), .DATA = AddressThenData(i + 1)})
-        Next
-        Return List
-    End Function
-
     <Test>
     Public Sub DeviceIDsGiveTheirKindAndName()
         Assert.AreEqual(New Integer() {EEPROMType.PCI_CARDBUS, EEPROMType.PCI_CARDBUS_GPIO, EEPROMType.PCI_1394, EEPROMType.PCI4410, EEPROMType.UNKNOWN, EEPROMType.UNKNOWN},

@@ -3,7 +3,8 @@
 ' file: the file named by the environment variable PCIBUS_MACHINE, else machine.txt beside this
 ' DLL (its format is described at the top of that file). Config space is 256 bytes per device,
 ' function 0 only; a device not in the file reads all ones and ignores writes. Memory dwords not
-' in the file read 0. A device wired to its EEPROM registers keeps a 256-byte EEPROM behind them.
+' in the file read 0. Each TI device keeps a 256-byte EEPROM, behind its EEPROM registers or on
+' two lines (SerialEEPROM.vb).
 Imports System.IO
 
 Public Class CPcibusAccess
@@ -94,31 +95,59 @@ Friend Class SimDevice
     Public Config(255) As Byte
     Public EEPROM(255) As Byte
     Public Wiring As String
+    Private Lines As SerialEEPROM
 
     Public Sub New(ByVal WiringName As String)
         Wiring = WiringName
         For i As Integer = 0 To 255
             EEPROM(i) = &HFF
         Next
+        Lines = New SerialEEPROM(EEPROM)
     End Sub
 
+    ''' <summary>
+    ''' The data line reads back in bit 0 of 0x8A (GPIO) or 0xFE (1394 lines), and as 07 (high) or
+    ''' 05 (low) at 0xAC (4410 lines).
+    ''' </summary>
     Public Function ReadConfig(ByVal Offset As Byte) As Byte
+        If (Wiring = "gpio" AndAlso Offset = &H8A) OrElse (Wiring = "1394" AndAlso Offset = &HFE) Then
+            Return (Config(Offset) And &HFE) Or If(Lines.Data, 1, 0)
+        ElseIf Wiring = "4410" AndAlso Offset = &HAC Then
+            Return If(Lines.Data, 7, 5)
+        End If
         Return Config(Offset)
     End Function
 
     ''' <summary>
     ''' Called after Length bytes from Offset were written. The EEPROM registers: 0xB1 holds the
-    ''' EEPROM address and 0xB0 the data; A1 written to 0xB2 loads the byte, A0 stores it.
+    ''' EEPROM address and 0xB0 the data; A1 written to 0xB2 loads the byte, A0 stores it. The
+    ''' lines (1 = high): GPIO data in bit 0 and clock in bit 1 of 0x8B; 1394 data in bit 0 of 0xFE
+    ''' and clock in bit 0 of 0xFF; 4410 data pulled low by 0x10 and clock by 0x10000 in the dword
+    ''' at 0x8C.
     ''' </summary>
     Public Sub Written(ByVal Offset As Byte, ByVal Length As Integer)
-        If Wiring = "registers" AndAlso Offset <= &HB2 AndAlso &HB2 < Offset + Length Then
-            Select Case Config(&HB2)
-                Case &HA1
-                    Config(&HB0) = EEPROM(Config(&HB1))
-                Case &HA0
-                    EEPROM(Config(&HB1)) = Config(&HB0)
-            End Select
-        End If
+        Select Case Wiring
+            Case "registers"
+                If Not Covers(Offset, Length, &HB2) Then Exit Sub
+                Select Case Config(&HB2)
+                    Case &HA1
+                        Config(&HB0) = EEPROM(Config(&HB1))
+                    Case &HA0
+                        EEPROM(Config(&HB1)) = Config(&HB0)
+                End Select
+            Case "gpio"
+                If Covers(Offset, Length, &H8B) Then Lines.Drive((Config(&H8B) And 1) = 1, (Config(&H8B) And 2) = 2)
+            Case "1394"
+                If Covers(Offset, Length, &HFE) Then Lines.Drive((Config(&HFE) And 1) = 1, Lines.HostClock)
+                If Covers(Offset, Length, &HFF) Then Lines.Drive(Lines.HostData, (Config(&HFF) And 1) = 1)
+            Case "4410"
+                Dim Pins As UInteger = BitConverter.ToUInt32(Config, &H8C)
+                If Covers(Offset, Length, &H8C) OrElse Covers(Offset, Length, &H8E) Then Lines.Drive((Pins And &H10) = 0, (Pins And &H10000) = 0)
+        End Select
     End Sub
+
+    Private Shared Function Covers(ByVal Offset As Byte, ByVal Length As Integer, ByVal Register As Byte) As Boolean
+        Return Offset <= Register AndAlso Register < Offset + Length
+    End Function
 
 End Class
