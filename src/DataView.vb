@@ -39,6 +39,7 @@ Public Class DataView
 
         DBWrite("Writing 0x" & DATA.ToString("X2") & " to address 0x" & ADDR.ToString("X2"))
         EEPROMNode.WriteByte(ADDR, DATA)
+        ' The EEPROM registers take the byte without waiting for the part to store it.
         SmallTick(20)
         DATA = EEPROMNode.ReadByte(ADDR)
         Row.SubItems(1).Text = DATA.ToString("X2")

@@ -45,7 +45,8 @@ Public Class RuleTests
         PCI.ReadPciByte(2, 0, 0, &HB3, Status)
         Assert.AreEqual({True, True, &H9}, {Device.EEPROM, Device.isSPDResettable, Status}, "SPD reset")
 
-        Assert.AreEqual({True, Color.DarkGreen.ToArgb}, {New GenericCardBusEEPROM(1, 0).EEPROM, New GenericCardBusEEPROM(1, 0).ForeColor.ToArgb}, "SPD set")
+        Device = New GenericCardBusEEPROM(1, 0)
+        Assert.AreEqual({True, Color.DarkGreen}, {Device.EEPROM, Device.ForeColor}, "SPD set")
 
         Device = New GenericCardBusEEPROM(3, 0)
         Assert.AreEqual({False, False, "PCI 1420 (SPD)", 3}, {Device.EEPROM, Device.isSPDResettable, Device.Text, Device.ImageIndex}, "not resettable")
