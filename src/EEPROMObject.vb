@@ -187,6 +187,7 @@ Public MustInherit Class EEPROMObject
         ' ADDR is a Byte, so the loop leaves at 255 before the increment would overflow.
         Do
             EEPROMData(ADDR) = ReadByte(ADDR)
+            ReadEEPROM(ADDR) = EEPROMData(ADDR)
             If ADDR = 255 Then Exit Do
             ADDR += 1
             ' Scales 0 to 255 onto 0 to 100. ADDR 128 gives 50.2, shown as 50.

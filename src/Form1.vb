@@ -553,21 +553,21 @@ Public Class Form1
                     'begin reading the data from the source file
                     Try
 
-                        Dim myStream2 As New StreamReader(EEPROMFilePath)
-                        ' Read each line from the file, put in the arraylist.
-                        For iCount = 0 To 255
-                            line = myStream2.ReadLine()
+                        Using myStream2 As New StreamReader(EEPROMFilePath)
+                            ' Read each line from the file, put in the arraylist.
+                            For iCount = 0 To 255
+                                line = myStream2.ReadLine()
 
-                            If line = Nothing Then Exit For
+                                If line = Nothing Then Exit For
 
-                            NewEEPROMEntry = Nothing
-                            RowArray = line.Split(delimChar)
+                                NewEEPROMEntry = Nothing
+                                RowArray = line.Split(delimChar)
 
-                            NewEEPROMEntry.DATA = Byte.Parse(RowArray(1), Globalization.NumberStyles.HexNumber)
-                            NewEEPROMEntry.ADDR = Byte.Parse(RowArray(0), Globalization.NumberStyles.HexNumber)
-                            DataFromFile.Add(NewEEPROMEntry)
-                        Next
-                        myStream2.Close()
+                                NewEEPROMEntry.DATA = Byte.Parse(RowArray(1), Globalization.NumberStyles.HexNumber)
+                                NewEEPROMEntry.ADDR = Byte.Parse(RowArray(0), Globalization.NumberStyles.HexNumber)
+                                DataFromFile.Add(NewEEPROMEntry)
+                            Next
+                        End Using
 
                         ' This is reached only after the whole file parses. A bad line shows
                         ' the error and the loop moves on to the next device, leaving this one

@@ -360,6 +360,8 @@ Public Class PCI4410EEPROM
 
 
         Next
+        ' The ninth clock, with data high, is the no-acknowledge that ends the read; eACK then
+        ' clocks once more before the stop.
         DataHighClockHigh()
         eACK()
         eSTOP()
