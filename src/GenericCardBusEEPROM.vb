@@ -97,11 +97,16 @@ Public Class GenericCardBusEEPROM
     Public Overrides Sub WriteByte(ByVal [ADDR] As Byte, ByVal DATA As Byte)
         Dim useless As Byte = 0
         Dim PCI As New PcibusAccessLib.CPcibusAccess
-        ' Address and data are loaded before the 0xA0 command byte. The method returns without
-        ' polling busy.
+        ' Address and data are loaded before the 0xA0 command byte. Busy is then polled, as in
+        ' ReadByte, so the next command does not load the registers while this one runs.
         PCI.WritePciByte(Bus, Dev, &H0, &HB1, ADDR)
         PCI.WritePciByte(Bus, Dev, &H0, &HB0, DATA)
         PCI.WritePciByte(Bus, Dev, &H0, &HB2, &HA0)
+        Wait_Time = 0
+        Do While ROMBusy() AndAlso Wait_Time < 25
+            SmallTick(0)
+            Wait_Time = Wait_Time + 1
+        Loop
     End Sub
     '#########################################################################################################
     Public Function GetSPDStatus() As Boolean
@@ -127,16 +132,17 @@ Public Class GenericCardBusEEPROM
     End Function
 
     ''' <summary>
-    ''' Stays False when the readback matches the written value.
+    ''' Stays False when the readback matches the original value.
     ''' </summary>
     Private Function SPDResetable() As Boolean
         Dim PCI As New PcibusAccessLib.CPcibusAccess
         Dim lSPD_REG As Byte
         Dim lSPD_REG2 As Byte
         PCI.ReadPciByte(Bus, Dev, &H0, &HB3, lSPD_REG2)
-        ' Writes 0 and reads back. A changed value means 0xB3 is writable, and only then is
-        ' the original restored, since an unchanged readback means the write had no effect.
-        PCI.WritePciByte(Bus, Dev, &H0, &HB3, &H0)
+        ' Writes the value with its SPD bit flipped and reads back. A changed value means 0xB3
+        ' is writable, and only then is the original restored, since an unchanged readback means
+        ' the write had no effect.
+        PCI.WritePciByte(Bus, Dev, &H0, &HB3, lSPD_REG2 Xor &H8)
         PCI.ReadPciByte(Bus, Dev, &H0, &HB3, lSPD_REG)
         If lSPD_REG <> lSPD_REG2 Then
             SPDResetable = True

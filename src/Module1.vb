@@ -248,6 +248,7 @@ Module Module1
             Case "AC42104C" '4451
                 DevEEPROM = 2
             Case "AC35104C" '1225
+                DevEEPROM = 1
             Case "AC19104C" 'redwoord (not tested yet)
                 DevEEPROM = 1
             Case "8019104C" 'TSB12LV23 (not tested yet)

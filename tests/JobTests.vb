@@ -93,6 +93,9 @@ Public Class JobTests
         End Using
         Assert.AreEqual(&H5A, Device.ReadByte(&H20))
         Assert.AreEqual({" 20", "5A", "01011010"}, Cells(View, &H20))
+        Device.WriteByte(&H21, &H11)
+        Device.WriteByte(&H22, &H22)
+        Assert.AreEqual({&H11, &H22}, {Device.ReadByte(&H21), Device.ReadByte(&H22)}, "one write after another")
     End Sub
 
     <Test>

@@ -26,8 +26,8 @@ Public Class RuleTests
 
     <Test>
     Public Sub DeviceIDsGiveTheirKindAndName()
-        Assert.AreEqual(New Integer() {EEPROMType.PCI_CARDBUS, EEPROMType.PCI_CARDBUS_GPIO, EEPROMType.PCI_1394, EEPROMType.PCI4410, EEPROMType.UNKNOWN, EEPROMType.UNKNOWN},
-                        {GetEEPROMType("AC46104C"), GetEEPROMType("AC52104C"), GetEEPROMType("8235104C"), GetEEPROMType("AC41104C"), GetEEPROMType("AC60104C"), GetEEPROMType("ac46104c")})
+        Assert.AreEqual(New Integer() {EEPROMType.PCI_CARDBUS, EEPROMType.PCI_CARDBUS_GPIO, EEPROMType.PCI_1394, EEPROMType.PCI4410, EEPROMType.UNKNOWN, EEPROMType.UNKNOWN, EEPROMType.PCI_CARDBUS},
+                        {GetEEPROMType("AC46104C"), GetEEPROMType("AC52104C"), GetEEPROMType("8235104C"), GetEEPROMType("AC41104C"), GetEEPROMType("AC60104C"), GetEEPROMType("ac46104c"), GetEEPROMType("AC35104C")})
         Assert.AreEqual({"PCI 4520", "XIO2x00", "Unknown", "Unknown"}, {DevIDLookup("AC46104C"), DevIDLookup("8235104C"), DevIDLookup("AC60104C"), DevIDLookup("ac46104c")})
     End Sub
 
@@ -40,10 +40,10 @@ Public Class RuleTests
     Public Sub SPDIsUsedSetResetOrRefused()
         Dim PCI As New PcibusAccessLib.CPcibusAccess
         Dim Status As Byte
-        PCI.WritePciByte(2, 0, 0, &HB3, &H1)
+        PCI.WritePciByte(2, 0, 0, &HB3, &H0)
         Dim Device As New GenericCardBusEEPROM(2, 0)
         PCI.ReadPciByte(2, 0, 0, &HB3, Status)
-        Assert.AreEqual({True, True, &H9}, {Device.EEPROM, Device.isSPDResettable, Status}, "SPD reset")
+        Assert.AreEqual({True, True, &H8}, {Device.EEPROM, Device.isSPDResettable, Status}, "SPD reset")
 
         Device = New GenericCardBusEEPROM(1, 0)
         Assert.AreEqual({True, Color.DarkGreen}, {Device.EEPROM, Device.ForeColor}, "SPD set")

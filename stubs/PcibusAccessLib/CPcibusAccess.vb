@@ -33,6 +33,8 @@ Public Class CPcibusAccess
                     Devices(Key(Convert.ToByte(Words(1), 16), Convert.ToByte(Words(2), 16))) = Current
                 Case "config"
                     HexBytes(Words).CopyTo(Current.Config, Convert.ToByte(Words(1), 16))
+                Case "fixed"
+                    Current.Fixed.Add(Convert.ToByte(Words(1), 16))
                 Case "eeprom"
                     HexBytes(Words).CopyTo(Current.EEPROM, Convert.ToByte(Words(1), 16))
                 Case "mem"
@@ -67,7 +69,7 @@ Public Class CPcibusAccess
 
     Public Sub WritePciByte(ByVal Bus As Byte, ByVal Dev As Byte, ByVal Func As Byte, ByVal Offset As Byte, ByVal Data As Byte)
         Dim Device As SimDevice = Find(Bus, Dev, Func)
-        If Device Is Nothing Then Exit Sub
+        If Device Is Nothing OrElse Device.Fixed.Contains(Offset) Then Exit Sub
         Device.Config(Offset) = Data
         Device.Written(Offset, 1)
     End Sub
@@ -95,7 +97,15 @@ Friend Class SimDevice
     Public Config(255) As Byte
     Public EEPROM(255) As Byte
     Public Wiring As String
+    ''' <summary>
+    ''' Config bytes that ignore byte writes.
+    ''' </summary>
+    Public Fixed As New List(Of Byte)
     Private Lines As SerialEEPROM
+    ''' <summary>
+    ''' Runs from a command to the EEPROM registers until the command ends.
+    ''' </summary>
+    Private Command As New Stopwatch
 
     Public Sub New(ByVal WiringName As String)
         Wiring = WiringName
@@ -106,11 +116,23 @@ Friend Class SimDevice
     End Sub
 
     ''' <summary>
-    ''' The data line reads back in bit 0 of 0x8A (GPIO) or 0xFE (1394 lines), and as 07 (high) or
-    ''' 05 (low) at 0xAC (4410 lines).
+    ''' A command to the EEPROM registers keeps them busy for 2 ms, or until 0xB3 has been read once
+    ''' with busy set.
+    ''' </summary>
+    Private Function Busy() As Boolean
+        Return Command.IsRunning AndAlso Command.ElapsedMilliseconds < 2
+    End Function
+
+    ''' <summary>
+    ''' 0xB3 shows busy in bit 5 (0x20) with the EEPROM registers. The data line reads back in bit 0
+    ''' of 0x8A (GPIO) or 0xFE (1394 lines), and as 07 (high) or 05 (low) at 0xAC (4410 lines).
     ''' </summary>
     Public Function ReadConfig(ByVal Offset As Byte) As Byte
-        If (Wiring = "gpio" AndAlso Offset = &H8A) OrElse (Wiring = "1394" AndAlso Offset = &HFE) Then
+        If Wiring = "registers" AndAlso Offset = &HB3 Then
+            Dim WasBusy As Boolean = Busy()
+            Command.Reset()
+            Return (Config(Offset) And &HDF) Or If(WasBusy, &H20, 0)
+        ElseIf (Wiring = "gpio" AndAlso Offset = &H8A) OrElse (Wiring = "1394" AndAlso Offset = &HFE) Then
             Return (Config(Offset) And &HFE) Or If(Lines.Data, 1, 0)
         ElseIf Wiring = "4410" AndAlso Offset = &HAC Then
             Return If(Lines.Data, 7, 5)
@@ -120,21 +142,22 @@ Friend Class SimDevice
 
     ''' <summary>
     ''' Called after Length bytes from Offset were written. The EEPROM registers: 0xB1 holds the
-    ''' EEPROM address and 0xB0 the data; A1 written to 0xB2 loads the byte, A0 stores it. The
-    ''' lines (1 = high): GPIO data in bit 0 and clock in bit 1 of 0x8B; 1394 data in bit 0 of 0xFE
-    ''' and clock in bit 0 of 0xFF; 4410 data pulled low by 0x10 and clock by 0x10000 in the dword
-    ''' at 0x8C.
+    ''' EEPROM address and 0xB0 the data; A1 written to 0xB2 loads the byte, A0 stores it, and a
+    ''' command written while busy is lost. The lines (1 = high): GPIO data in bit 0 and clock in
+    ''' bit 1 of 0x8B; 1394 data in bit 0 of 0xFE and clock in bit 0 of 0xFF; 4410 data pulled low
+    ''' by 0x10 and clock by 0x10000 in the dword at 0x8C.
     ''' </summary>
     Public Sub Written(ByVal Offset As Byte, ByVal Length As Integer)
         Select Case Wiring
             Case "registers"
-                If Not Covers(Offset, Length, &HB2) Then Exit Sub
+                If Not Covers(Offset, Length, &HB2) OrElse Busy() Then Exit Sub
                 Select Case Config(&HB2)
                     Case &HA1
                         Config(&HB0) = EEPROM(Config(&HB1))
                     Case &HA0
                         EEPROM(Config(&HB1)) = Config(&HB0)
                 End Select
+                Command.Restart()
             Case "gpio"
                 If Covers(Offset, Length, &H8B) Then Lines.Drive((Config(&H8B) And 1) = 1, (Config(&H8B) And 2) = 2)
             Case "1394"
