@@ -40,6 +40,8 @@ Public Class RuleTests
     Public Sub SPDIsUsedSetResetOrRefused()
         Dim PCI As New PcibusAccessLib.CPcibusAccess
         Dim Status As Byte
+        PCI.ReadPciByte(2, 0, 0, &HB3, Status)
+        Assert.AreEqual(&H9, Status, "SPD reset by the scan from 01, the other bits kept")
         PCI.WritePciByte(2, 0, 0, &HB3, &H0)
         Dim Device As New GenericCardBusEEPROM(2, 0)
         PCI.ReadPciByte(2, 0, 0, &HB3, Status)
