@@ -8,8 +8,8 @@ Public MustInherit Class EEPROMObject
     Inherits TreeNode
 
     Public EEPROM As Boolean
-    Public Bus As Byte = Bus
-    Public Dev As Byte = Dev
+    Public Bus As Byte
+    Public Dev As Byte
     ''' <summary>
     ''' Mirror of addresses 0 to 255, filled by ReadEntireEEPROM.
     ''' </summary>
@@ -29,12 +29,8 @@ Public MustInherit Class EEPROMObject
 
     Public Sub WriteEntireEEPROM(ByVal EEPROM_DATA As ArrayList)
 
-        Dim PcibusAccess As New PcibusAccessLib.CPcibusAccess
-        Dim ErrStr As String = Nothing
         Dim iCounter As Double = 0
-        Dim iPreviousPercent As Integer
         Dim intTotalBytes As Integer
-        Dim bytTempDataShouldbe As Byte
         Dim bytTempDataReadback As Byte
         Dim bytOrigReg255 As Byte
 
@@ -107,16 +103,15 @@ Public MustInherit Class EEPROMObject
             If bytTempDataReadback <> tmpSTRUCT_EEPROMINFO.DATA Then
                 '\\ We have a problem.
                 DBWrite("READBACK MISMATCH")
-                ' 3 + 48 shows Yes/No/Cancel with a warning icon. Yes returns 6, No returns 7, and
-                ' Cancel returns 2, which is treated as abort.
-                Select Case CStr(MsgBox("Verify Failed @ Address 0x" & Hex(tmpSTRUCT_EEPROMINFO.ADDR).PadLeft(2, "0") & ". Attempt Repair?", 3 + 48, "Error Detected"))
-                    Case 6 ''Yes.
+                ' Cancel is treated as abort.
+                Select Case MsgBox("Verify Failed @ Address 0x" & Hex(tmpSTRUCT_EEPROMINFO.ADDR).PadLeft(2, "0") & ". Attempt Repair?", MsgBoxStyle.YesNoCancel + MsgBoxStyle.Exclamation, "Error Detected")
+                    Case MsgBoxResult.Yes
                         WriteByte(tmpSTRUCT_EEPROMINFO.ADDR, tmpSTRUCT_EEPROMINFO.DATA)
                         SmallTick(iWaitLength)
-                    Case 7 ''No.
-                        MsgBox("Skipping Address 0x" & Hex(tmpSTRUCT_EEPROMINFO.ADDR).PadLeft(2, "0"), 0 + 64, "Verify Error")
-                    Case 2 ''Abort.
-                        MsgBox("EEPROM verification aborted.", 0 + 64, "Verify Error")
+                    Case MsgBoxResult.No
+                        MsgBox("Skipping Address 0x" & Hex(tmpSTRUCT_EEPROMINFO.ADDR).PadLeft(2, "0"), MsgBoxStyle.Information, "Verify Error")
+                    Case MsgBoxResult.Cancel
+                        MsgBox("EEPROM verification aborted.", MsgBoxStyle.Information, "Verify Error")
                         Cursor.Current = Cursors.Default
                         WaitFRM.Hide()
                         Exit Sub
@@ -136,8 +131,6 @@ Public MustInherit Class EEPROMObject
 
         ReadEntireEEPROM()
 
-        Dim Data_String As String
-
         Dim data As New DataView(Me)
         Dim LV As ListView = data.ListView1
         data.Bus = Bus
@@ -145,15 +138,14 @@ Public MustInherit Class EEPROMObject
         data.Text = data.Text & " (Bus: " & Bus & " Device: " & Dev & ")"
 
         Dim temp_byte As Byte
-        Dim temp_counter As Int16 = Nothing
+        Dim temp_counter As Int16
 
         For Each temp_byte In EEPROMData
-            Data_String = temp_byte
             LV.Items.Add(" " & temp_counter.ToString("X2"))
             ' Rows are added in address order from 0, so the row index equals the address.
             LV.Items(temp_counter).SubItems.Add(EEPROMData(temp_counter).ToString("X2"))
             ' Binary column padded to eight digits, so 5 shows as 00000101.
-            LV.Items(temp_counter).SubItems.Add(Convert.ToString(Convert.ToByte(EEPROMData(temp_counter)), 2).PadLeft(8, "0"c))
+            LV.Items(temp_counter).SubItems.Add(Convert.ToString(EEPROMData(temp_counter), 2).PadLeft(8, "0"c))
             temp_counter += 1
         Next
 
@@ -164,12 +156,8 @@ Public MustInherit Class EEPROMObject
     End Sub
 
     Public Function ReadEntireEEPROM() As Byte()
-        Dim PcibusAccess As New PcibusAccessLib.CPcibusAccess
-        Dim ErrStr As String = Nothing
         Dim ADDR As Byte = 0
-        Dim DATA As Byte = Nothing
         Dim ReadEEPROM(255) As Byte
-        Dim cnt As Byte = 0
         Dim Pct As Byte = 0
 
         DBWrite("Beginning EEPROM dump.")
@@ -239,11 +227,11 @@ Public MustInherit Class EEPROMObject
         byteFastEEPROM_Check_Read(2) = ReadByte(&HFC)
         byteFastEEPROM_Check_Read(3) = ReadByte(&HFD)
         byteFastEEPROM_Check_Read(4) = ReadByte(&HFE)
-        If CInt(byteFastEEPROM_Check_Read(0)) = &HAA AndAlso _
-                CInt(byteFastEEPROM_Check_Read(1)) = &HBB AndAlso _
-                CInt(byteFastEEPROM_Check_Read(2)) = &HCC AndAlso _
-                CInt(byteFastEEPROM_Check_Read(3)) = &HDD AndAlso _
-                CInt(byteFastEEPROM_Check_Read(4)) = &HEE Then
+        If byteFastEEPROM_Check_Read(0) = &HAA AndAlso _
+                byteFastEEPROM_Check_Read(1) = &HBB AndAlso _
+                byteFastEEPROM_Check_Read(2) = &HCC AndAlso _
+                byteFastEEPROM_Check_Read(3) = &HDD AndAlso _
+                byteFastEEPROM_Check_Read(4) = &HEE Then
             DBWrite("EEPROM is HighSpeed")
             Fast_EEPROM = True
             ''\\ Restore values.

@@ -12,7 +12,7 @@ Public Class GenericCardBusEEPROM
         Dim PCI As New PcibusAccessLib.CPcibusAccess
         Dim ConfReg As UInteger
         PCI.ReadPciDword(BusNumber, DeviceNumber, &H0, &H0, ConfReg)
-        Dim CARDBUSTEMP As Byte
+        Dim SPD_Reg As Byte
         With Me
             .Bus = BusNumber
             .Dev = DeviceNumber
@@ -35,9 +35,9 @@ Public Class GenericCardBusEEPROM
                 .EEPROM = True
             ElseIf .isSPDResettable Then
                 DBWrite("SPD not set, attempting reset.")
-                PCI.ReadPciByte(Bus, Dev, &H0, &HB3, CARDBUSTEMP)
+                PCI.ReadPciByte(Bus, Dev, &H0, &HB3, SPD_Reg)
                 ' The OR keeps the other 0xB3 bits. The 20-tick wait comes before the recheck.
-                PCI.WritePciByte(.Bus, .Dev, &H0, &HB3, CARDBUSTEMP Or &H8)
+                PCI.WritePciByte(.Bus, .Dev, &H0, &HB3, SPD_Reg Or &H8)
                 SmallTick(20)
                 If GetSPDStatus() Then
                     DBWrite("SPD successfully reset.")
@@ -67,11 +67,11 @@ Public Class GenericCardBusEEPROM
 
 
     '#########################################################################################################
-    Public Overrides Function ReadByte(ByVal [ADDR] As Byte) As Byte
-        Dim useless As Byte
+    Public Overrides Function ReadByte(ByVal ADDR As Byte) As Byte
+        Dim DATA As Byte
         Dim PCI As New PcibusAccessLib.CPcibusAccess
         ' The address is loaded before the 0xA1 command byte, which is written last.
-        PCI.WritePciByte(Bus, Dev, &H0, &HB1, [ADDR])
+        PCI.WritePciByte(Bus, Dev, &H0, &HB1, ADDR)
         PCI.WritePciByte(Bus, Dev, &H0, &HB2, &HA1)
         Wait_Time = 0
         ' Polls busy at most 25 times. On the 25th busy reading it sets EEPROM_TIMEOUT_ERROR
@@ -85,17 +85,15 @@ Public Class GenericCardBusEEPROM
                     Exit Do
                 End If
             Else
-                PCI.ReadPciByte(Bus, Dev, &H0, &HB0, useless)
-                Return useless
+                PCI.ReadPciByte(Bus, Dev, &H0, &HB0, DATA)
+                Return DATA
             End If
         Loop
-        ' Nothing for a Byte is 0, so a timeout reads as a stored 0 unless
-        ' EEPROM_TIMEOUT_ERROR is checked.
-        Return Nothing
+        ' A timeout therefore reads as a stored 0 unless EEPROM_TIMEOUT_ERROR is checked.
+        Return 0
     End Function
     '#########################################################################################################
-    Public Overrides Sub WriteByte(ByVal [ADDR] As Byte, ByVal DATA As Byte)
-        Dim useless As Byte = 0
+    Public Overrides Sub WriteByte(ByVal ADDR As Byte, ByVal DATA As Byte)
         Dim PCI As New PcibusAccessLib.CPcibusAccess
         ' Address and data are loaded before the 0xA0 command byte. Busy is then polled, as in
         ' ReadByte, so the next command does not load the registers while this one runs.
@@ -136,18 +134,18 @@ Public Class GenericCardBusEEPROM
     ''' </summary>
     Private Function SPDResetable() As Boolean
         Dim PCI As New PcibusAccessLib.CPcibusAccess
-        Dim lSPD_REG As Byte
-        Dim lSPD_REG2 As Byte
-        PCI.ReadPciByte(Bus, Dev, &H0, &HB3, lSPD_REG2)
+        Dim lSPD_REG_READBACK As Byte
+        Dim lSPD_REG_ORIG As Byte
+        PCI.ReadPciByte(Bus, Dev, &H0, &HB3, lSPD_REG_ORIG)
         ' Writes the value with its SPD bit flipped and reads back. A changed value means 0xB3
         ' is writable, and only then is the original restored, since an unchanged readback means
         ' the write had no effect.
-        PCI.WritePciByte(Bus, Dev, &H0, &HB3, lSPD_REG2 Xor &H8)
-        PCI.ReadPciByte(Bus, Dev, &H0, &HB3, lSPD_REG)
-        If lSPD_REG <> lSPD_REG2 Then
+        PCI.WritePciByte(Bus, Dev, &H0, &HB3, lSPD_REG_ORIG Xor &H8)
+        PCI.ReadPciByte(Bus, Dev, &H0, &HB3, lSPD_REG_READBACK)
+        If lSPD_REG_READBACK <> lSPD_REG_ORIG Then
             SPDResetable = True
             DBWrite("SPD is resetable")
-            PCI.WritePciByte(Bus, Dev, &H0, &HB3, lSPD_REG2)
+            PCI.WritePciByte(Bus, Dev, &H0, &HB3, lSPD_REG_ORIG)
         Else
             DBWrite("SPD is NOT resetable.")
         End If
