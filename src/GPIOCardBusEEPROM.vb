@@ -105,10 +105,10 @@ Public Class GPIOCardBusEEPROM
     Sub DataLowClockLow()
         PCI.WritePciByte(Bus, Dev, &H0, &H8B, &H0)
     End Sub
-    Public Overrides Sub WriteByte(ByVal [Address] As Byte, ByVal [Data] As Byte)
+    Public Overrides Sub WriteByte(ByVal Address As Byte, ByVal Data As Byte)
         ' Bits go out most significant first, so Address 0x50 becomes "01010000".
-        Dim DataValue As String = System.Convert.ToString([Data], 2).PadLeft(8, "0"c)
-        Dim AddrValue As String = System.Convert.ToString([Address], 2).PadLeft(8, "0"c)
+        Dim DataValue As String = System.Convert.ToString(Data, 2).PadLeft(8, "0"c)
+        Dim AddrValue As String = System.Convert.ToString(Address, 2).PadLeft(8, "0"c)
         Dim WRITE_CMD As String = "10100000"
         Dim lArrayCmd() As Char = WRITE_CMD.ToCharArray
         Dim lArrayD() As Char = DataValue.ToCharArray
@@ -196,22 +196,22 @@ Public Class GPIOCardBusEEPROM
     ''' Random read: a control byte ending in 0 plus the address sets the pointer, then a
     ''' repeated start with a control byte ending in 1 reads eight bits.
     ''' </summary>
-    Public Overrides Function ReadByte(ByVal [Address] As Byte) As Byte
-        Dim AddressValue As String = System.Convert.ToString([Address], 2).PadLeft(8, "0"c)
-        Dim AddrER As Byte
+    Public Overrides Function ReadByte(ByVal Address As Byte) As Byte
+        Dim AddressValue As String = System.Convert.ToString(Address, 2).PadLeft(8, "0"c)
+        Dim DataReg As Byte
         Dim DataStream As String
         Dim temp As String
         Dim Counter As Integer
 
-        Dim WRITE_CMD As String = "10100001"
-        Dim READ_CMD As String = "10100000"
+        Dim WRITE_CMD As String = "10100000"
+        Dim READ_CMD As String = "10100001"
         Dim lArrayCmd() As Char = WRITE_CMD.ToCharArray
         Dim lArrayA() As Char = AddressValue.ToCharArray
         Dim lArrayR() As Char = READ_CMD.ToCharArray
 
         eSTART()
         Dim X As Char
-        For Each X In lArrayR
+        For Each X In lArrayCmd
             Select Case X
                 Case "1"c
                     DataHighClockLow()
@@ -260,7 +260,7 @@ Public Class GPIOCardBusEEPROM
         '================================================================
         eSTART()
         ' No stop comes before this repeated start, so the pointer just loaded is kept.
-        For Each X In lArrayCmd
+        For Each X In lArrayR
             Select Case X
                 Case "1"c
                     DataHighClockLow()
@@ -291,10 +291,10 @@ Public Class GPIOCardBusEEPROM
             Tick()
             DataHighClockHigh()
             Tick()
-            PCI.ReadPciByte(Bus, Dev, &H0, &H8A, AddrER)
-            ' Only the lowest bit of config byte 0x8A counts. The string test equals (AddrER
+            PCI.ReadPciByte(Bus, Dev, &H0, &H8A, DataReg)
+            ' Only the lowest bit of config byte 0x8A counts. The string test equals (DataReg
             ' And 1) = 1.
-            If (System.Convert.ToString(AddrER, 2).EndsWith("1")) Then
+            If (System.Convert.ToString(DataReg, 2).EndsWith("1")) Then
                 temp = "1"
             Else
                 temp = "0"

@@ -52,7 +52,7 @@ Public Class Generic1394EEPROM
         PCI.ReadPciDword(Bus, Dev, 0, &H10, BaseAddress)
         PCI.ReadMemDword(BaseAddress, MemoryMap)
         ' Only bit 24 counts: 0x01000000 passes, 0x00FFFFFF does not.
-        If (CType(MemoryMap, Int64) And &H1000000) = &H1000000 Then
+        If (MemoryMap And &H1000000) = &H1000000 Then
             EEPROM = True
             Me.Text = FriendlyName
             Me.ForeColor = Drawing.Color.DarkGreen
@@ -129,10 +129,10 @@ Public Class Generic1394EEPROM
         PCI.WritePciByte(Bus, Dev, 0, &HFE, &H0)
         PCI.WritePciByte(Bus, Dev, 0, &HFF, &H0)
     End Sub
-    Public Overrides Sub WriteByte(ByVal [Address] As Byte, ByVal [Data] As Byte)
+    Public Overrides Sub WriteByte(ByVal Address As Byte, ByVal Data As Byte)
         ' Bits go out most significant first, so Data 5 becomes "00000101".
-        Dim DataValue As String = System.Convert.ToString([Data], 2).PadLeft(8, "0"c)
-        Dim AddrValue As String = System.Convert.ToString([Address], 2).PadLeft(8, "0"c)
+        Dim DataValue As String = System.Convert.ToString(Data, 2).PadLeft(8, "0"c)
+        Dim AddrValue As String = System.Convert.ToString(Address, 2).PadLeft(8, "0"c)
         Dim WRITE_CMD As String = "10100000"
         Dim lArrayCmd() As Char = WRITE_CMD.ToCharArray
         Dim lArrayD() As Char = DataValue.ToCharArray
@@ -213,29 +213,29 @@ Public Class Generic1394EEPROM
         eACK()
         eSTOP()
         ' Gives the part time to finish its internal write before the next access.
-        SmallTick(CType(EEPROM_WAIT_TIME, Long))
+        SmallTick(EEPROM_WAIT_TIME)
     End Sub
 
     ''' <summary>
     ''' Random read: a control byte ending in 0 plus the address sets the pointer, then a
     ''' repeated start with a control byte ending in 1 clocks out eight data bits.
     ''' </summary>
-    Public Overrides Function ReadByte(ByVal [Address] As Byte) As Byte
-        Dim AddressValue As String = System.Convert.ToString([Address], 2).PadLeft(8, "0"c)
-        Dim AddrER As Byte
+    Public Overrides Function ReadByte(ByVal Address As Byte) As Byte
+        Dim AddressValue As String = System.Convert.ToString(Address, 2).PadLeft(8, "0"c)
+        Dim DataReg As Byte
         Dim DataStream As String
         Dim temp As String
         Dim Counter As Integer
 
-        Dim WRITE_CMD As String = "10100001"
-        Dim READ_CMD As String = "10100000"
+        Dim WRITE_CMD As String = "10100000"
+        Dim READ_CMD As String = "10100001"
         Dim lArrayCmd() As Char = WRITE_CMD.ToCharArray
         Dim lArrayA() As Char = AddressValue.ToCharArray
         Dim lArrayR() As Char = READ_CMD.ToCharArray
 
         eSTART()
         Dim X As Char
-        For Each X In lArrayR
+        For Each X In lArrayCmd
             Select Case X
                 Case "1"c
                     DataHighClockLow()
@@ -285,7 +285,7 @@ Public Class Generic1394EEPROM
         eSTART()
         ' No stop comes before this repeated start, so the address pointer just loaded is kept
         ' for the read.
-        For Each X In lArrayCmd
+        For Each X In lArrayR
             Select Case X
                 Case "1"c
                     DataHighClockLow()
@@ -316,10 +316,10 @@ Public Class Generic1394EEPROM
             Tick()
             DataHighClockHigh()
             Tick()
-            PCI.ReadPciByte(Bus, Dev, &H0, Me.ReadDataAddr, AddrER)
-            ' Only the lowest bit of the register counts. The string test equals (AddrER And
+            PCI.ReadPciByte(Bus, Dev, &H0, Me.ReadDataAddr, DataReg)
+            ' Only the lowest bit of the register counts. The string test equals (DataReg And
             ' 1) = 1.
-            If (System.Convert.ToString(AddrER, 2).EndsWith("1")) Then
+            If (System.Convert.ToString(DataReg, 2).EndsWith("1")) Then
                 temp = "1"
             Else
                 temp = "0"

@@ -240,7 +240,7 @@ Public Class PCI4410EEPROM
     Public Overrides Function ReadByte(ByVal Address As Byte) As Byte
         'Open Daddr Port (0xA0)
 
-        Dim Daddr As String = Convert.ToString(Address, 2).PadLeft(8, "0")
+        Dim bAddr As String = Convert.ToString(Address, 2).PadLeft(8, "0")
 
         Dim nDaddr, nDaddrRead, tmpData As String
         Dim tmp As Char
@@ -248,11 +248,11 @@ Public Class PCI4410EEPROM
         nDaddrRead = "10100001"
         nDaddr = "10100000"
 
-        Dim nDaddrArray(), nDaddrReadArray(), DaddrArray() As Char
+        Dim nDaddrArray(), nDaddrReadArray(), bAddrArray() As Char
 
         nDaddrReadArray = nDaddrRead.ToCharArray
         nDaddrArray = nDaddr.ToCharArray
-        DaddrArray = Daddr.ToCharArray
+        bAddrArray = bAddr.ToCharArray
 
         eSTART()
 
@@ -281,7 +281,7 @@ Public Class PCI4410EEPROM
 
         eACK()
 
-        For Each tmp In DaddrArray
+        For Each tmp In bAddrArray
             Select Case tmp
                 Case "1"
                     DataHighClockLow()
