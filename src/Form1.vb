@@ -47,15 +47,12 @@ Public Class Form1
 
         'create variable PciAccess
         Dim PciAccess As New PcibusAccessLib.CPcibusAccess
-        Dim PciAccessFlag As Boolean
-        Dim D64Read As UInt32
+        Dim D32Read As UInt32
 
 
         Dim G_PCINODE As TreeNode
         Dim B_PCINODE As TreeNode
         Dim D_PCINODE As TreeNode
-
-        PciAccessFlag = True
 
         'sets up variables to be used to scan the pci bus(es)
         Dim Bus, Dev As Byte
@@ -77,11 +74,11 @@ Public Class Form1
                     ' vendor ID in the low 16 bits, so the X8 text ends in the vendor ID. For
                     ' example, 0x8231104C formats as "8231104C". Only function 0 of each
                     ' device is read.
-                    PciAccess.ReadPciDword(Bus, Dev, 0, 0, D64Read)
+                    PciAccess.ReadPciDword(Bus, Dev, 0, 0, D32Read)
 
                     'device vendor ID = 104c for calteza
 
-                    If (D64Read.ToString("X8").EndsWith("104C")) Then
+                    If (D32Read.ToString("X8").EndsWith("104C")) Then
 
                         'if no device has been found yet, add the TI controller group
                         'enclosing the devices at the top of the treeview
@@ -127,10 +124,10 @@ Public Class Form1
 
                         ' This passes the full ID text, device ID then vendor ID, e.g.
                         ' "8231104C".
-                        Select Case GetEEPROMType(D64Read.ToString("X8"))
+                        Select Case GetEEPROMType(D32Read.ToString("X8"))
 
                             Case EEPROMType.UNKNOWN
-                                DBWrite("Unknown TI device found (" & D64Read.ToString("X8") & ")")
+                                DBWrite("Unknown TI device found (" & D32Read.ToString("X8") & ")")
                                 DBWrite("Location: Bus " & Bus & ", Device " & Dev & ".")
 
                                 Dim DevFlag As Integer
@@ -160,25 +157,25 @@ Public Class Form1
                                 Else
                                     '...it's not cardbus, ieee1394, or putt-putt... so x2:
                                     'first: output a "red light" warning
-                                    Dim F_PCINODE2 As New TreeNode
+                                    Dim F_PCINODE As New TreeNode
                                     ' This is a plain TreeNode, not an EEPROMObject. It never
                                     ' enters EEPROMArrayList, so BatchBurn skips it, and
                                     ' clicking it makes the casts in ContextMenu1_Popup and
                                     ' TreeView1_MouseDown fall into their Catch blocks.
-                                    F_PCINODE2.Text = D64Read.ToString("X8")
+                                    F_PCINODE.Text = D32Read.ToString("X8")
                                     DBWrite("Device is not 1394/CardBus/PCIe.")
                                     DBWrite("Device cannot be programmed by WinROM.")
-                                    D_PCINODE.Nodes.Add(F_PCINODE2)
+                                    D_PCINODE.Nodes.Add(F_PCINODE)
                                     ' This node still counts toward DevCounter, so a machine
                                     ' with only such devices does not exit.
                                     DevCounter += 1
-                                    F_PCINODE2.ForeColor = Color.Red
-                                    F_PCINODE2.ImageIndex = 7
-                                    F_PCINODE2.SelectedImageIndex = 7
+                                    F_PCINODE.ForeColor = Color.Red
+                                    F_PCINODE.ImageIndex = 7
+                                    F_PCINODE.SelectedImageIndex = 7
                                 End If
 
                             Case EEPROMType.PCI_CARDBUS
-                                DBWrite("TI CardBus device found (" & D64Read.ToString("X8") & ")")
+                                DBWrite("TI CardBus device found (" & D32Read.ToString("X8") & ")")
                                 DBWrite("Location: Bus " & Bus & ", Device " & Dev & ".")
                                 EEPROMInfo = New GenericCardBusEEPROM(Bus, Dev)
                                 D_PCINODE.Nodes.Add(EEPROMInfo)
@@ -186,7 +183,7 @@ Public Class Form1
                                 DevCounter += 1
 
                             Case EEPROMType.PCI_CARDBUS_GPIO
-                                DBWrite("TI GPI/O CardBus device found (" & D64Read.ToString("X8") & ")")
+                                DBWrite("TI GPI/O CardBus device found (" & D32Read.ToString("X8") & ")")
                                 DBWrite("Location: Bus " & Bus & ", Device " & Dev & ".")
                                 EEPROMInfo = New GPIOCardBusEEPROM(Bus, Dev)
                                 D_PCINODE.Nodes.Add(EEPROMInfo)
@@ -194,7 +191,7 @@ Public Class Form1
                                 DevCounter += 1
 
                             Case EEPROMType.PCI_1394
-                                DBWrite("TI IEEE1394 device found (" & D64Read.ToString("X8") & ")")
+                                DBWrite("TI IEEE1394 device found (" & D32Read.ToString("X8") & ")")
                                 DBWrite("Location: Bus " & Bus & ", Device " & Dev & ".")
                                 EEPROMInfo = New Generic1394EEPROM(Bus, Dev)
                                 D_PCINODE.Nodes.Add(EEPROMInfo)
@@ -202,7 +199,7 @@ Public Class Form1
                                 DevCounter += 1
 
                             Case EEPROMType.PCI4410
-                                DBWrite("TI 4410 device found (" & D64Read.ToString("X8") & ")")
+                                DBWrite("TI 4410 device found (" & D32Read.ToString("X8") & ")")
                                 DBWrite("Location: Bus " & Bus & ", Device " & Dev & ".")
                                 EEPROMInfo = New PCI4410EEPROM(Bus, Dev)
                                 D_PCINODE.Nodes.Add(EEPROMInfo)
@@ -242,8 +239,6 @@ Public Class Form1
 
         DBWrite("User clicked MenuItem1 : Begin EEPROM read...")
 
-        Dim EEPROMInfoTemp(255) As String
-
         'the tree node that is currently active is hereby known as the
         'EEPROMNode...
         Dim EEPROMNode As EEPROMObject = TreeView1.SelectedNode
@@ -253,7 +248,6 @@ Public Class Form1
 
             Console.WriteLine("Good")
             'OK start the EEPROM read process.....
-            Dim WaitForm_CLS As New WaitForm()
             EEPROMNode.PopulateLV()
         Else
             'bad, or it must be a computer :)
@@ -270,7 +264,7 @@ Public Class Form1
         Dim line As String
         Dim RowArray() As String
         Dim NewEEPROMEntry As STRUCT_EEPROMINFO
-        Dim delimChar As Char = Chr(9)
+        Dim delimChar As Char = ControlChars.Tab
         Dim DataFromFile As New ArrayList
 
         DBWrite("User clicked MenuItem2: Program EEPROM from file.")
@@ -282,8 +276,6 @@ Public Class Form1
             OpenFileDialog1.FileName = EEPROMNode.DeviceID & ".txt"
             If OpenFileDialog1.ShowDialog = DialogResult.OK Then
                 If MsgBox("Begin Flashing EEPROM with Contents of " & OpenFileDialog1.FileName & "?", MsgBoxStyle.YesNo, "WinROM") = MsgBoxResult.Yes Then
-
-                    Dim WaitForm_CLS As New WaitForm()
 
                     'open the file to be read
                     Dim myStream As New StreamReader(OpenFileDialog1.FileName)
@@ -334,8 +326,6 @@ Public Class Form1
 
         Dim EEPROMNode As EEPROMObject = TreeView1.SelectedNode
 
-        Dim WaitForm_CLS As New WaitForm()
-
         If EEPROMNode.EEPROM Then
 
             If MsgBox("OK to fill EEPROM (Bus: " & EEPROMNode.Bus & " Device: " & EEPROMNode.Dev & ")?", MsgBoxStyle.YesNo, "WinROM") = MsgBoxResult.Yes Then
@@ -371,16 +361,16 @@ Public Class Form1
             ' item, About included.
             PopupNode = TreeView1.SelectedNode
 
-            For Each PopupMenu1303 As MenuItem In TreeView1.ContextMenu.MenuItems
+            For Each PopupItem As MenuItem In TreeView1.ContextMenu.MenuItems
                 If PopupNode.EEPROM Then
-                    PopupMenu1303.Visible = True
+                    PopupItem.Visible = True
                 Else
-                    PopupMenu1303.Visible = False
+                    PopupItem.Visible = False
                 End If
             Next
         Catch ex As Exception
-            For Each PopupMenu0823 As MenuItem In TreeView1.ContextMenu.MenuItems
-                PopupMenu0823.Visible = False
+            For Each PopupItem As MenuItem In TreeView1.ContextMenu.MenuItems
+                PopupItem.Visible = False
             Next
         End Try
 
@@ -454,7 +444,6 @@ Public Class Form1
         ' throw before the menu is shown. The empty Catch ignores them.
         Try
             Dim SenderTreeView As System.Windows.Forms.TreeView = CType(sender, System.Windows.Forms.TreeView)
-            Dim SenderContextMenu As System.Windows.Forms.Menu.MenuItemCollection = TreeView1.ContextMenu.MenuItems
 
             Dim MouseDownLoc As System.Drawing.Point = New System.Drawing.Point(e.X, e.Y)
             Dim TVClickedNode As EEPROMObject = SenderTreeView.GetNodeAt(MouseDownLoc)
@@ -489,7 +478,7 @@ Public Class Form1
 
         DBWrite("User has selected Batch Burn.")
 
-        Dim delimChar As Char = Chr(9)
+        Dim delimChar As Char = ControlChars.Tab
         Dim EEPROMArrayItem As EEPROMObject
         Dim pciLib As New PcibusAccessLib.CPcibusAccess
         Dim pciRegD As UInt32
@@ -506,7 +495,7 @@ Public Class Form1
         begindir = Directory.GetCurrentDirectory
         Console.WriteLine(begindir)
 
-        DBWrite("Current Directory: " & begindir.ToString)
+        DBWrite("Current Directory: " & begindir)
 
         'erm. read through the arraylist containing the eeprom objects.....
         For Each EEPROMArrayItem In EEPROMArrayList
@@ -553,10 +542,10 @@ Public Class Form1
                     'begin reading the data from the source file
                     Try
 
-                        Using myStream2 As New StreamReader(EEPROMFilePath)
+                        Using myStream As New StreamReader(EEPROMFilePath)
                             ' Read each line from the file, put in the arraylist.
                             For iCount = 0 To 255
-                                line = myStream2.ReadLine()
+                                line = myStream.ReadLine()
 
                                 If line = Nothing Then Exit For
 
@@ -576,8 +565,7 @@ Public Class Form1
                         EEPROMArrayItem.PopulateLV()
                         'end reading the data from a file, write to the eeprom
                     Catch
-                        Dim iError As Integer
-                        iError = MsgBox("Programming data source file error in line " & iCount + 1 & "." & vbCrLf & "            Programming aborted.", MsgBoxStyle.Exclamation, "Data Source File Error")
+                        MsgBox("Programming data source file error in line " & iCount + 1 & "." & vbCrLf & "            Programming aborted.", MsgBoxStyle.Exclamation, "Data Source File Error")
                     End Try
                 Else
                     'the file wasn't found.
