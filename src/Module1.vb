@@ -111,8 +111,6 @@ Module Module1
     ''' </summary>
     Public Function DevIDLookup(ByVal DevID As String) As String
 
-        DevIDLookup = ""
-
         Select Case DevID
             Case "AC8D104C"
                 Return "PCI xx20"
@@ -212,80 +210,80 @@ Module Module1
 
         Select Case DevID
             Case "AC8D104C" 'DEVICE ID OF New 4520 PCI XX20
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "AC46104C" 'DEVICE ID OF 4520 PCI 4520
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "AC40104C" 'DEVICE ID OF 4450 PCI 4450/4451
-                DevEEPROM = 2
+                DevEEPROM = EEPROMType.PCI_CARDBUS_GPIO
             Case "AC1B104C" 'DEVICE ID OF 4450 PCI 4450/4451/6010
-                DevEEPROM = 2
+                DevEEPROM = EEPROMType.PCI_CARDBUS_GPIO
             Case "AC52104C" 'DEV ID of 1451B
-                DevEEPROM = 2
+                DevEEPROM = EEPROMType.PCI_CARDBUS_GPIO
             Case "8020104C" 'DEV ID of 26
-                DevEEPROM = 3
+                DevEEPROM = EEPROMType.PCI_1394
             Case "AC8E104C" 'DEVICE ID OF New 4520 PCI XX20
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "AC41104C" 'PCI 4410
-                DevEEPROM = 4
+                DevEEPROM = EEPROMType.PCI4410
             Case "AC48104C" 'PCI 7610
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "AC54104C" 'PCI 1620
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "AC55104C" 'PCI 1520
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "AC50104C" 'PCI 1410
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "AC51104C" 'PCI 1420
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "AC49104C" 'PCI 7410
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "AC47104C" 'PCI 7510
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "AC56104C" 'PCI 1510
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "AC44104C" '4510
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "AC42104C" '4451
-                DevEEPROM = 2
+                DevEEPROM = EEPROMType.PCI_CARDBUS_GPIO
             Case "AC35104C" '1225
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "AC19104C" 'redwoord (not tested yet)
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "8019104C" 'TSB12LV23 (not tested yet)
-                DevEEPROM = 3
+                DevEEPROM = EEPROMType.PCI_1394
             Case "8021104C" 'TSB43AA22 (not tested yet)
-                DevEEPROM = 3
+                DevEEPROM = EEPROMType.PCI_1394
             Case "8022104C" 'TSB12LV27 (not tested yet)
-                DevEEPROM = 3
+                DevEEPROM = EEPROMType.PCI_1394
             Case "8023104C" 'TSB43AB22 (not tested yet)
-                DevEEPROM = 3
+                DevEEPROM = EEPROMType.PCI_1394
             Case "8026104C" 'TSB43AB21 (not tested yet)
-                DevEEPROM = 3
+                DevEEPROM = EEPROMType.PCI_1394
             Case "8024104C" 'TSB43AB23 (not tested yet)
-                DevEEPROM = 3
+                DevEEPROM = EEPROMType.PCI_1394
             Case "8025104C" 'TSB82AA2 (not tested yet)
-                DevEEPROM = 3
+                DevEEPROM = EEPROMType.PCI_1394
             Case "8031104C" '7x21
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "AC1C104C" '1225
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "AC1A104C" '7510
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "8231104C" 'XIO2x00 (not tested yet)
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "8235104C" 'XIO2x15 (not tested yet)
-                DevEEPROM = 3
+                DevEEPROM = EEPROMType.PCI_1394
             Case "8036104C" 'PCI x515 (not tested yet)
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "8039104C" 'PCI xx12 (not tested yet)
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "8232104C" 'XIO 3130 (not tested yet)
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case "823E104C" 'Cheetah Express (not tested yet)
-                DevEEPROM = 1
+                DevEEPROM = EEPROMType.PCI_CARDBUS
             Case Else
                 'Unknown Device. need to define its Device ID.
-                DevEEPROM = 0
+                DevEEPROM = EEPROMType.UNKNOWN
         End Select
 
         Return DevEEPROM
@@ -303,7 +301,6 @@ Module Module1
         Dim StopTime As Long
         Dim Freq As Long
         Dim CurrentRunTime As Long
-        Dim Counter As Long
 
         Do While True
             If QueryPerformanceCounter(StartTime) = 0 Then 'Counter is zero = not supported
@@ -316,10 +313,7 @@ Module Module1
                     ' milliseconds when assigned to a Long.
                     CurrentRunTime = (StopTime - StartTime) / Freq * 1000
                     If CurrentRunTime >= Duration Then
-                        Counter = 0
                         Exit Function
-                    Else
-                        Counter += 1
                     End If
 
                 Loop
